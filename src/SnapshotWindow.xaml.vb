@@ -94,10 +94,8 @@ Partial Public Class SnapshotWindow
 		' Must match the ModifyTime_ line that GetGraphic writes first into the info text.
 		' Changing either format breaks the comparison.
 		Dim myModifyTime As String = "ModifyTime_" & currentAspect.ModificationTime
-		Dim myInfoFile As String = infoFolder & "
-" & fileName
-		Dim mySnapshotFile As String = snapshotFolder & "
-" & fileName.Replace("information", "snapshot")
+		Dim myInfoFile As String = infoFolder & "\" & fileName
+		Dim mySnapshotFile As String = snapshotFolder & "\" & fileName.Replace("information", "snapshot")
 
 		If Not System.IO.File.Exists(myInfoFile) Then
 			Return True ''if it does not exist it has changed
@@ -110,10 +108,8 @@ Partial Public Class SnapshotWindow
 		Dim temp As String = Decrypt(myInfoFile, storedPassword)
 		If temp.Length > 21 Then
 			If temp.Substring(21, myModifyTime.Length) = myModifyTime Then
-				System.IO.File.Move(myInfoFile, myInfoFile.Replace(infoFolder & "
-", infoFolder))
-				System.IO.File.Move(mySnapshotFile, mySnapshotFile.Replace(snapshotFolder & "
-", snapshotFolder))
+				System.IO.File.Move(myInfoFile, myInfoFile.Replace(infoFolder & "\", infoFolder))
+				System.IO.File.Move(mySnapshotFile, mySnapshotFile.Replace(snapshotFolder & "\", snapshotFolder))
 				Return True
 			Else
 				Return False
@@ -135,34 +131,22 @@ Partial Public Class SnapshotWindow
 		viewCode = Code
 
 		Dim mySnapShotFile As String = myObject.Name & _
-		"
-" & _
+		"_" & _
 		myAspect.Name & _
-		"
-" & _
+		"_" & _
 		myObject.id.ToString() & _
-		"
-" & _
+		"_" & _
 		myAspect.id.ToString() & _
 		".png"
-		mySnapShotFile = mySnapShotFile.Replace("\\", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("/", "
-")
-		mySnapShotFile = mySnapShotFile.Replace(":", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("*", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("?", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("""", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("<", "
-")
-		mySnapShotFile = mySnapShotFile.Replace(">", "
-")
-		mySnapShotFile = mySnapShotFile.Replace("|", "
-")
+		mySnapShotFile = mySnapShotFile.Replace("\\", "_")
+		mySnapShotFile = mySnapShotFile.Replace("/", "_")
+		mySnapShotFile = mySnapShotFile.Replace(":", "_")
+		mySnapShotFile = mySnapShotFile.Replace("*", "_")
+		mySnapShotFile = mySnapShotFile.Replace("?", "_")
+		mySnapShotFile = mySnapShotFile.Replace("""", "_")
+		mySnapShotFile = mySnapShotFile.Replace("<", "_")
+		mySnapShotFile = mySnapShotFile.Replace(">", "_")
+		mySnapShotFile = mySnapShotFile.Replace("|", "_")
 
 		' The file name built above is also the info file name. The snapshot name is derived from
 		' it by replacing "information" with "snapshot".
@@ -411,7 +395,7 @@ Partial Public Class SnapshotWindow
 			End If
 
 			' Save file to disk
-			mySnapShotFile = infoFolder & mySnapShotFile
+			mySnapShotFile = infoFolder & "\" & mySnapShotFile
 
 			' Append mode: if a file already exists at this path, the new text is added to it
 			' rather than replacing it.
@@ -576,34 +560,22 @@ Partial Public Class SnapshotWindow
 		capture = New PngBitmapEncoder()
 		Try
 			' Save to file
-			Dim mySnapShotFile As String = currentObject.Name & "
-" & _
-			currentAspect.Name & "
-" & _
-			currentObject.id.ToString() & "
-" & _
+			Dim mySnapShotFile As String = currentObject.Name & "_" & _
+			currentAspect.Name & "_" & _
+			currentObject.id.ToString() & "_" & _
 			currentAspect.id.ToString() & _
 			".png"
 
-			mySnapShotFile = mySnapShotFile.Replace("\\", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("/", "
-")
-			mySnapShotFile = mySnapShotFile.Replace(":", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("*", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("?", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("""", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("<", "
-")
-			mySnapShotFile = mySnapShotFile.Replace(">", "
-")
-			mySnapShotFile = mySnapShotFile.Replace("|", "
-")
-			mySnapShotFile = snapshotFolder & mySnapShotFile
+			mySnapShotFile = mySnapShotFile.Replace("\\", "_")
+			mySnapShotFile = mySnapShotFile.Replace("/", "_")
+			mySnapShotFile = mySnapShotFile.Replace(":", "_")
+			mySnapShotFile = mySnapShotFile.Replace("*", "_")
+			mySnapShotFile = mySnapShotFile.Replace("?", "_")
+			mySnapShotFile = mySnapShotFile.Replace("""", "_")
+			mySnapShotFile = mySnapShotFile.Replace("<", "_")
+			mySnapShotFile = mySnapShotFile.Replace(">", "_")
+			mySnapShotFile = mySnapShotFile.Replace("|", "_")
+			mySnapShotFile = snapshotFolder & "\" & mySnapShotFile
 
 			Dim snapStream As New FileStream(mySnapShotFile, FileMode.Create)
 			' If capturedImage is Nothing, this throws. The exception is swallowed, no PNG is
