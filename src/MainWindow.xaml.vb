@@ -206,9 +206,9 @@ Class MainWindow
 
             End If
         Next
-        ' Unless strdownStr is "With", a licensed machine starts capturing at once and an
-        ' unlicensed one closes.
-        If strdownStr <> "With" Then
+        ' Unless /ld=With was given (getCommandParams lowercases it to "with"), a licensed machine
+        ' starts capturing at once and an unlicensed one closes.
+        If strdownStr <> "with" Then
             If BtnStart.IsEnabled Then
                 getSelection()
                 startTimer()
@@ -432,7 +432,7 @@ Class MainWindow
 
         ' blnForce always closes. In "With" mode a normal end only stops the run and leaves the
         ' window open.
-        If strdownStr <> "With" Or blnForce Then
+        If strdownStr <> "with" Or blnForce Then
             Me.Close()
             Me.Close()
         Else
