@@ -153,9 +153,6 @@ Class MainWindow
         Else
             BtnStart.IsEnabled = True
         End If
-        MainWin = New SnapshotWindow(strProfile, strToFile, strToDecFile, strAppDirName2, intTimerVal, Label6.Content)
-        ' isDone starts True so the first processNext call can dispatch a capture.
-        MainWin.isDone = True
         Dim macList2 As String = LblMac.Content.ToString
         ' The licence text is read line by line. "// Tags" and "// Aspect Objects" open sections,
         ' and "// Custom" or "// Updated" closes them.
@@ -206,6 +203,10 @@ Class MainWindow
 
             End If
         Next
+        ' Created once Label6 holds the sender address, which goes under each snapshot.
+        MainWin = New SnapshotWindow(strProfile, strToFile, strToDecFile, strAppDirName2, intTimerVal, Label6.Content)
+        ' isDone starts True so the first processNext call can dispatch a capture.
+        MainWin.isDone = True
         ' Unless /ld=With was given (getCommandParams lowercases it to "with"), a licensed machine
         ' starts capturing at once and an unlicensed one closes.
         If strdownStr <> "with" Then
