@@ -274,7 +274,8 @@ Class MainWindow
             compTimer.Stop()
             compTimer = Nothing
         End If
-        If currObj <> "" Then
+        ' A category is picked only when none is current, as at the start of a run.
+        If currObj = "" Then
             getCalcObject()
         End If
         ' A new capture is dispatched only once SnapshotWindow has set isDone. Otherwise the timer
@@ -290,7 +291,9 @@ Class MainWindow
                     ' "- 3  of 12".
                     lblFile.Content = abbas.AspectCategory.Name & " - " & (lDic.Item(currObj) + 1).ToString & "  of " & numLoop & "    " & abbObj.Name & " " & abbas.Name
                 Else
-                    lDic.Item(currObj) = 0
+                    ' A finished category keeps a counter of 64, which getCalcObject passes over,
+                    ' so the next category is picked, or none when all are done.
+                    lDic.Item(currObj) = 64
                     getCalcObject()
                     If currObj <> "" Then
                         lDic.Item(currObj) = lDic.Item(currObj) + 1
