@@ -87,8 +87,9 @@ Partial Public Class SnapshotWindow
 
 	''' <summary>
 	''' Decides whether a graphic needs a new snapshot. Returns False only when the info file and
-	''' the PNG both exist, the decrypted text is longer than 21 characters, and the text at offset
-	''' 21 differs from the ModifyTime_ marker. Every other case returns True.
+	''' the PNG both exist, the decrypted text is longer than 21 characters, and it starts with the
+	''' current ModifyTime_ marker. When the marker differs, the old files are first moved out of
+	''' their folders. Every other case returns True.
 	''' </summary>
 	Public Function HasChanged(fileName As String) As Boolean
 		' Must match the ModifyTime_ line that GetGraphic writes first into the info text.
@@ -107,7 +108,7 @@ Partial Public Class SnapshotWindow
 		' so it falls through to True.
 		Dim temp As String = Decrypt(myInfoFile, storedPassword)
 		If temp.Length > 21 Then
-			If temp.Substring(21, myModifyTime.Length) = myModifyTime Then
+			If temp.Substring(0, myModifyTime.Length) <> myModifyTime Then
 				System.IO.File.Move(myInfoFile, myInfoFile.Replace(infoFolder & "\", infoFolder))
 				System.IO.File.Move(mySnapshotFile, mySnapshotFile.Replace(snapshotFolder & "\", snapshotFolder))
 				Return True
