@@ -398,9 +398,8 @@ Partial Public Class SnapshotWindow
 			' Save file to disk
 			mySnapShotFile = infoFolder & "\" & mySnapShotFile
 
-			' Append mode: if a file already exists at this path, the new text is added to it
-			' rather than replacing it.
-			Dim CheckSumStream As New StreamWriter(mySnapShotFile, True)
+			' A file already at this path is replaced, so it holds one encrypted text.
+			Dim CheckSumStream As New StreamWriter(mySnapShotFile, False)
 			Dim myRepEncrypter As New StringCipher(storedPassword)
 			myStr = myRepEncrypter.EncryptStringToString(myStr)
 			myRepEncrypter = Nothing
