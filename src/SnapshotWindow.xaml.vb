@@ -577,10 +577,10 @@ Partial Public Class SnapshotWindow
 			mySnapShotFile = mySnapShotFile.Replace("|", "_")
 			mySnapShotFile = snapshotFolder & "\" & mySnapShotFile
 
-			Dim snapStream As New FileStream(mySnapShotFile, FileMode.Create)
-			' If capturedImage is Nothing, this throws. The exception is swallowed, no PNG is
-			' written, and isDone is still set.
+			' If capturedImage is Nothing, this throws before the file is opened. The exception is
+			' swallowed, no PNG is written, and isDone is still set.
 			capture.Frames.Add(BitmapFrame.Create(capturedImage))
+			Dim snapStream As New FileStream(mySnapShotFile, FileMode.Create)
 			capture.Save(snapStream) ''File Location 
 			snapStream.Close()
 			snapStream.Dispose()
