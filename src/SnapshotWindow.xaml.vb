@@ -219,7 +219,7 @@ Partial Public Class SnapshotWindow
 			End If
 
 			If graphicElement.Height * scaleFactor > screenHeigth - 44 Then
-				scaleFactor = (screenHeigth / graphicElement.Height)
+				scaleFactor = ((screenHeigth - 44) / graphicElement.Height)
 			End If
 
 			Me.SnapshotCanvas.Width = graphicElement.Width * scaleFactor + 120
