@@ -64,12 +64,12 @@ Class MainWindow
         If Not dDic2.TryGetValue("Timer Sec", intTimerVal) Then
             intTimerVal = 30
         End If
-        ' Values below 30 are raised to 30, so captures are never started more often than every 30
-        ' seconds.
+        ' Values below 30 are raised to 30 and values above 600 lowered to 600, so captures are
+        ' started every 30 to 600 seconds.
         If intTimerVal < 30 Then
             intTimerVal = 30
         ElseIf intTimerVal > 600 Then
-            intTimerVal = 60
+            intTimerVal = 600
         End If
 
         ' This runs before InitializeComponent, so no control exists yet; the window closes
