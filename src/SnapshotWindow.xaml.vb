@@ -204,7 +204,7 @@ Partial Public Class SnapshotWindow
 			graphicElement = elementStorage.GetElement(afwAspect)
 
 			Dim screenWidth As Integer = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width
-			Dim screenHeigth As Integer = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height
+			Dim screenHeight As Integer = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height
 			' Scale the graphic so that the whole object is visible on the screen.
 
 			scaleFactor = 1.0 ' Start with the scale set to maximum.
@@ -218,8 +218,8 @@ Partial Public Class SnapshotWindow
 				scaleFactor = (screenWidth / graphicElement.Width)
 			End If
 
-			If graphicElement.Height * scaleFactor > screenHeigth - 44 Then
-				scaleFactor = ((screenHeigth - 44) / graphicElement.Height)
+			If graphicElement.Height * scaleFactor > screenHeight - BarHeight Then
+				scaleFactor = ((screenHeight - BarHeight) / graphicElement.Height)
 			End If
 
 			Me.SnapshotCanvas.Width = graphicElement.Width * scaleFactor + 120
@@ -366,7 +366,7 @@ Partial Public Class SnapshotWindow
 					Canvas.SetTop(graphicsViewer, 8)
 
 					' From:
-					If (graphicWidth > 425) Then
+					If (graphicWidth > MinimumPelronoWidth) Then
 						' The sender line is added only when the scaled graphic is wider than 425.
 						' It is placed at the bottom edge of the graphic.
 						Dim c As New Controls.Label
