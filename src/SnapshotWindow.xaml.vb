@@ -399,15 +399,15 @@ Partial Public Class SnapshotWindow
 			mySnapShotFile = infoFolder & "\" & mySnapShotFile
 
 			' A file already at this path is replaced, so it holds one encrypted text.
-			Dim CheckSumStream As New StreamWriter(mySnapShotFile, False)
+			Dim infoStream As New StreamWriter(mySnapShotFile, False)
 			Dim myRepEncrypter As New StringCipher(storedPassword)
 			myStr = myRepEncrypter.EncryptStringToString(myStr)
 			myRepEncrypter = Nothing
 
-			CheckSumStream.WriteLine(myStr)
-			CheckSumStream.Close()
-			CheckSumStream.Dispose()
-			CheckSumStream = Nothing
+			infoStream.WriteLine(myStr)
+			infoStream.Close()
+			infoStream.Dispose()
+			infoStream = Nothing
 
 		Catch ex As Exception
 			isDone = True
@@ -454,7 +454,7 @@ Partial Public Class SnapshotWindow
 
 					myVisual = RenderToVisual(xpsDocument1, targetPanel)
 
-					capturedImage = SavePngToMemoryStreamPPX(myVisual, graphicWidth, graphicHeight)
+					capturedImage = RenderToBitmap(myVisual, graphicWidth, graphicHeight)
 				End Using
 				myMemoryStream.Dispose()
 				myMemoryStream.Close()
@@ -471,7 +471,7 @@ Partial Public Class SnapshotWindow
 	End Sub
 
 	' Handles situations where the width of the element is bigger than the screen.
-	Private Function SavePngToMemoryStreamPPX(myVisual As Visual, displayWidth As Double, displayHeight As Double) As BitmapSource
+	Private Function RenderToBitmap(myVisual As Visual, displayWidth As Double, displayHeight As Double) As BitmapSource
 		' Returns Nothing for a missing visual or a zero or negative size.
 		Try
 			If myVisual Is Nothing Then
@@ -504,7 +504,7 @@ Partial Public Class SnapshotWindow
 		End Try
 	End Function
 
-	Public Function DewHost() As Window
+	Public Function GetHostWindow() As Window
 		Return GetWindow(Me)
 	End Function
 
