@@ -333,7 +333,7 @@ Partial Public Class SnapshotWindow
 
 				' The category "CI_210" and these three codes pass genericElementId to the viewer.
 				' All others pass elementReference.
-				If myAspect.AspectCategory.Name = "CI_210" = True Or Code = "aCV_24_x_x_2" = True Or Code = "aCV_50_x_x_3" = True Or Code = "aCV_23_x_x_1" = True Then
+				If myAspect.AspectCategory.Name = "CI_210" Or Code = "aCV_24_x_x_2" Or Code = "aCV_50_x_x_3" Or Code = "aCV_23_x_x_1" Then
 					MyCV.GetGraphicsViewerControl(accessAdapter, graphicsViewer, genericElementId, AddressOf SnapshotWindow_ShowMessage)
 				Else
 					MyCV.GetGraphicsViewerControl(accessAdapter, graphicsViewer, elementReference, AddressOf SnapshotWindow_ShowMessage)
@@ -353,11 +353,6 @@ Partial Public Class SnapshotWindow
 					graphicsViewer.MaxWidth = graphicWidth
 					graphicsViewer.MaxHeight = graphicHeight
 					graphicsViewer.Background = Brushes.LightGray
-
-					Dim enumerator As IEnumerator = graphicsViewer.GetLocalValueEnumerator
-					Do While enumerator.MoveNext
-						Dim current As Object = enumerator.Current
-					Loop
 
 					' Below - Added to show title and from mail
 					SnapshotCanvas.Children.Clear()
@@ -621,9 +616,6 @@ Partial Public Class SnapshotWindow
 
 		Dim systemVisual As Visual
 		Try
-			Dim myChildOfViewPort As Integer
-
-			myChildOfViewPort = SnapshotCanvas.Children.Count
 			Dim writer As XpsDocumentWriter = XpsDocument.CreateXpsDocumentWriter(document)
 			writer.Write(targetElement)
 			systemVisual = document.GetFixedDocumentSequence().DocumentPaginator.GetPage(0).Visual
