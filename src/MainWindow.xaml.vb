@@ -19,7 +19,7 @@ Class MainWindow
     Private currObj As String
     Private compTimer As System.Windows.Threading.DispatcherTimer
     Private blnStarted As Boolean
-    Private MainWin As SnapshotWindow
+    Private snapshotWin As SnapshotWindow
     Private objMgr As IAfwObjectManager
     Private dDic2 As New Dictionary(Of String, String)
     Private strKey As String = ""
@@ -204,9 +204,9 @@ Class MainWindow
             End If
         Next
         ' Created once Label6 holds the sender address, which goes under each snapshot.
-        MainWin = New SnapshotWindow(strProfile, strToFile, strToDecFile, strAppDirName2, intTimerVal, Label6.Content)
+        snapshotWin = New SnapshotWindow(strProfile, strToFile, strToDecFile, strAppDirName2, intTimerVal, Label6.Content)
         ' isDone starts True so the first processNext call can dispatch a capture.
-        MainWin.isDone = True
+        snapshotWin.isDone = True
         ' Unless /ld=With was given (getCommandParams lowercases it to "with"), a licensed machine
         ' starts capturing at once and an unlicensed one closes.
         If strdownStr <> "with" Then
@@ -219,8 +219,8 @@ Class MainWindow
 
         End If
 
-        MainWin.Activate()
-        MainWin.Show()
+        snapshotWin.Activate()
+        snapshotWin.Show()
     End Sub
 
     ''' <summary>
@@ -280,7 +280,7 @@ Class MainWindow
         End If
         ' A new capture is dispatched only once SnapshotWindow has set isDone. Otherwise the timer
         ' is simply re-armed and the step waits another interval.
-        If MainWin.isDone And blnStarted Then
+        If snapshotWin.isDone And blnStarted Then
             abbas = Nothing
             If currObj <> "" Then
                 If lDic.Item(currObj) < (numLoop - 1) Then
@@ -312,8 +312,8 @@ Class MainWindow
                 CloseWindow(False)
                 Exit Sub
             Else
-                MainWin.isDone = False
-                MainWin.GetGraphic(abbObj, abbas, objMgr, dDic(currObj))
+                snapshotWin.isDone = False
+                snapshotWin.GetGraphic(abbObj, abbas, objMgr, dDic(currObj))
             End If
 
         End If
@@ -564,7 +564,7 @@ Class MainWindow
         Dim astr2() As String = Directory.GetFiles(strToFile)
         For Each name In astr2
 
-            readValue = MainWin.Decrypt(name, strProfile)
+            readValue = snapshotWin.Decrypt(name, strProfile)
             Dim sw As New StreamWriter(strToResFile & name.Substring(strToFile.Length), True)
             sw.WriteLine(readValue)
             sw.Close()
@@ -591,12 +591,12 @@ Class MainWindow
 
         abbas = Nothing
         abbass = Nothing
-        ' objMgr and MainWin may be Nothing when the constructor closed the window early.
+        ' objMgr and snapshotWin may be Nothing when the constructor closed the window early.
         If Not objMgr Is Nothing Then
             objMgr.Dispose()
         End If
-        If Not MainWin Is Nothing Then
-            MainWin.Dispose()
+        If Not snapshotWin Is Nothing Then
+            snapshotWin.Dispose()
         End If
 
     End Sub
